@@ -74,6 +74,9 @@ Module Functions
         bm(1).Save(TD & "ch.png")
         bm(2).Save(TD & "cp.png")
         fsIn.Close()
+        For Each b As System.Drawing.Bitmap In bm
+            b.Dispose()
+        Next
     End Sub
 
 #Region "Convert PNG to BMP"
@@ -156,6 +159,7 @@ Module Functions
         System.Runtime.InteropServices.Marshal.Copy(bh, 0, bl(1).Scan0, cBitmap.Width * cBitmap.Height)
         cBitmap.UnlockBits(bl(0))
         nBitmap.UnlockBits(bl(1))
+        cBitmap.Dispose()
         Return nBitmap
     End Function
 #End Region

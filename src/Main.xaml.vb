@@ -89,7 +89,9 @@ Class Main
         If Dialog.ShowDialog(Me) = True Then
             Try
                 If Dialog.FilterIndex = 2 Then
-                    ConvertBMPToPNG(Orb).Save(Dialog.FileName, ImageFormat.Png)
+                    Using Png As System.Drawing.Image = ConvertBMPToPNG(Orb)
+                        Png.Save(Dialog.FileName, ImageFormat.Png)
+                    End Using
                 Else
                     File.Copy(Orb, Dialog.FileName, True)
                 End If
