@@ -14,7 +14,7 @@ Module Functions
 
 #Region "P/Invoke Imports"
     '//Code from pinvoke.net - Thanks!
-    <DllImport("dwmapi", CharSet:=CharSet.Auto, SetLastError:=True)> Public Function DwmExtendFrameIntoClientArea(ByVal HandleToWindow As IntPtr, ByRef Margins As Main.M) As Integer
+    <DllImport("dwmapi", CharSet:=CharSet.Auto, SetLastError:=True)> Public Function DwmExtendFrameIntoClientArea(ByVal HandleToWindow As IntPtr, ByRef Margins As Main.Margins) As Integer
     End Function
     <DllImport("dwmapi", CharSet:=CharSet.Auto, SetLastError:=True)> Public Function DwmIsCompositionEnabled(ByRef Enabled As Boolean) As Boolean
     End Function

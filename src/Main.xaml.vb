@@ -11,7 +11,7 @@ Class Main
     ''' <summary>
     ''' The margins that DwmExtendFrameIntoClientArea takes; -1 on every side covers the whole window.
     ''' </summary>
-    Public Structure M
+    Public Structure Margins
         Public LeftWidth As Integer
         Public RightWidth As Integer
         Public TopHeight As Integer
@@ -31,7 +31,7 @@ Class Main
         Dim Enabled As Boolean
         DwmIsCompositionEnabled(Enabled)
         If Enabled = True Then
-            Dim Margins As New M With {.LeftWidth = -1, .RightWidth = -1, .TopHeight = -1, .BottomHeight = -1}
+            Dim Margins As New Margins With {.LeftWidth = -1, .RightWidth = -1, .TopHeight = -1, .BottomHeight = -1}
             DwmExtendFrameIntoClientArea(WindowHandle, Margins)
             Background = Brushes.Transparent
             HwndSource.FromHwnd(WindowHandle).CompositionTarget.BackgroundColor = Colors.Transparent
