@@ -36,7 +36,7 @@ Module Functions
     Sub Msg(ByVal Content As String, ByVal Type As Boolean)
         Try
             '//Will only work on Windows Vista+
-            TaskDialog(Main.WindowHandle, IntPtr.Zero, "Windows 7 Start Orb Changer", If(Type = True, "Success", "Error"), Content, 0, If(Type = True, DialogIcons.TracingOK, DialogIcons.TracingError), Nothing)
+            TaskDialog(Main.WindowHandle, IntPtr.Zero, "Windows 7 Start Orb Changer", If(Type = True, "Success", "Error"), Content, 0, If(Type = True, DialogIcons.Success, DialogIcons.Error), Nothing)
         Catch ex As EntryPointNotFoundException
             MessageBox.Show(Content, If(Type = True, "Success", "Error"), MessageBoxButton.OK, If(Type = True, MessageBoxImage.Information, MessageBoxImage.Error))
         End Try
