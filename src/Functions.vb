@@ -109,7 +109,7 @@ Module Functions
         Dim bmp As System.Drawing.Bitmap = ImageStream(msImg)
         Dim oldBmp As System.Drawing.Bitmap = Nothing
         ' This loads the same file again, so its size matches bmp for GetPixel.
-        oldBmp = ISB(PNG)
+        oldBmp = BitmapFromFile(PNG)
         For X As Integer = 0 To bmp.Width - 1
             For Y As Integer = 0 To bmp.Height - 1
                 Dim color As System.Drawing.Color = bmp.GetPixel(X, Y)
@@ -189,7 +189,7 @@ Module Functions
         ' left open.
         Return System.Drawing.Image.FromStream(mDownloader)
     End Function
-    Function ISB(ByVal [File] As String) As System.Drawing.Bitmap
+    Function BitmapFromFile(ByVal [File] As String) As System.Drawing.Bitmap
         Dim sRead As New FileStream([File], FileMode.Open)
         Dim bRead As New BinaryReader(sRead)
         Dim bBuffer() As Byte = bRead.ReadBytes(CInt(sRead.Length))
