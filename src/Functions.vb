@@ -107,9 +107,8 @@ Module Functions
         ' encoding.
         msImg.Position = 0
         Dim bmp As System.Drawing.Bitmap = ImageStream(msImg)
-        Dim oldBmp As System.Drawing.Bitmap = Nothing
         ' This loads the same file again, so its size matches bmp for GetPixel.
-        oldBmp = BitmapFromFile(PNG)
+        Dim oldBmp As System.Drawing.Bitmap = BitmapFromFile(PNG)
         For X As Integer = 0 To bmp.Width - 1
             For Y As Integer = 0 To bmp.Height - 1
                 Dim color As System.Drawing.Color = bmp.GetPixel(X, Y)
@@ -175,8 +174,7 @@ Module Functions
         Dim bBuffer() As Byte = bRead.ReadBytes(CInt(sRead.Length))
         bRead.Close()
         sRead.Close()
-        Dim mDownloader As New MemoryStream(bBuffer)
-        Return mDownloader
+        Return New MemoryStream(bBuffer)
     End Function
     Function ImageStream(ByVal ms As MemoryStream) As System.Drawing.Bitmap
         Dim bRead As New BinaryReader(ms)
@@ -184,10 +182,9 @@ Module Functions
         bRead.Close()
         ' This closes the caller's stream.
         ms.Close()
-        Dim mDownloader As New MemoryStream(bBuffer)
         ' GDI+ needs the stream kept open for the bitmap's lifetime, so the new MemoryStream is
         ' left open.
-        Return System.Drawing.Image.FromStream(mDownloader)
+        Return System.Drawing.Image.FromStream(New MemoryStream(bBuffer))
     End Function
     Function BitmapFromFile(ByVal [File] As String) As System.Drawing.Bitmap
         Dim sRead As New FileStream([File], FileMode.Open)
@@ -195,8 +192,7 @@ Module Functions
         Dim bBuffer() As Byte = bRead.ReadBytes(CInt(sRead.Length))
         bRead.Close()
         sRead.Close()
-        Dim mDownloader As New MemoryStream(bBuffer)
-        Return System.Drawing.Image.FromStream(mDownloader)
+        Return System.Drawing.Image.FromStream(New MemoryStream(bBuffer))
     End Function
 #End Region
 
