@@ -86,18 +86,17 @@ Module Functions
         src.StreamSource = ImageStreamer(PNG)
         src.CacheOption = BitmapCacheOption.OnLoad
         src.EndInit()
-        Dim w1 As Integer = src.PixelHeight
-        Dim w2 As Integer = src.PixelWidth
-        ' w2 is the width and w1 the height. Drawing into a rect of the pixel size keeps the
-        ' source DPI from scaling the image.
-        Dim rtb As New RenderTargetBitmap(w2, w1, 96, 96, PixelFormats.Pbgra32)
+        Dim Height As Integer = src.PixelHeight
+        Dim Width As Integer = src.PixelWidth
+        ' Drawing into a rect of the pixel size keeps the source DPI from scaling the image.
+        Dim rtb As New RenderTargetBitmap(Width, Height, 96, 96, PixelFormats.Pbgra32)
         Dim msImg As New MemoryStream()
         Dim dv As New DrawingVisual()
         Using dc As DrawingContext = dv.RenderOpen()
             ' Transparent areas are composited over black. The loop below then restores each
             ' pixel's original alpha from the unrendered file.
-            dc.DrawRectangle(Brushes.Black, Nothing, New Rect(0, 0, w2, w1))
-            dc.DrawImage(src, New Rect(0, 0, w2, w1))
+            dc.DrawRectangle(Brushes.Black, Nothing, New Rect(0, 0, Width, Height))
+            dc.DrawImage(src, New Rect(0, 0, Width, Height))
         End Using
         rtb.Render(dv)
         Dim pngEncoder As BitmapEncoder = New PngBitmapEncoder()
