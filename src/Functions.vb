@@ -48,24 +48,24 @@ Module Functions
     ''' </summary>
     Sub ConvertBMPToPNGSplit(ByVal BMP As String)
         Dim fsIn As New System.IO.FileStream(BMP, FileMode.Open)
-        Dim ii As Integer = 54
+        Dim FrameSize As Integer = 54
         Dim bm(2) As System.Drawing.Bitmap
-        bm(0) = New System.Drawing.Bitmap(ii, ii)
-        bm(1) = New System.Drawing.Bitmap(ii, ii)
-        bm(2) = New System.Drawing.Bitmap(ii, ii)
-        Dim str() As Byte
+        bm(0) = New System.Drawing.Bitmap(FrameSize, FrameSize)
+        bm(1) = New System.Drawing.Bitmap(FrameSize, FrameSize)
+        bm(2) = New System.Drawing.Bitmap(FrameSize, FrameSize)
+        Dim Pixels() As Byte
         ' Skips the 54-byte header: a 14-byte file header plus a 40-byte info header.
         fsIn.Seek(54, SeekOrigin.Begin)
         Dim i As Integer = 0
         Do
-            ReDim str(ii * ii * 4 - 1)
-            fsIn.Read(str, 0, str.Length)
-            For X As Integer = 0 To ii - 1
-                For Y As Integer = 0 To ii * 4 - 1 Step 4
-                    ' BMP rows are stored bottom-up, so file row X becomes image row ii-X-1. Bytes
+            ReDim Pixels(FrameSize * FrameSize * 4 - 1)
+            fsIn.Read(Pixels, 0, Pixels.Length)
+            For X As Integer = 0 To FrameSize - 1
+                For Y As Integer = 0 To FrameSize * 4 - 1 Step 4
+                    ' BMP rows are stored bottom-up, so file row X becomes image row FrameSize-X-1. Bytes
                     ' run B,G,R,A and are reordered for FromArgb(A,R,G,B). The first frame in the
                     ' file fills bm(2), so the file's frame order is reversed.
-                    bm(bm.Length - i - 1).SetPixel(Y \ 4, ii - X - 1, System.Drawing.Color.FromArgb(str(X * ii * 4 + Y + 3), str(X * ii * 4 + Y + 2), str(X * ii * 4 + Y + 1), str(X * ii * 4 + Y)))
+                    bm(bm.Length - i - 1).SetPixel(Y \ 4, FrameSize - X - 1, System.Drawing.Color.FromArgb(Pixels(X * FrameSize * 4 + Y + 3), Pixels(X * FrameSize * 4 + Y + 2), Pixels(X * FrameSize * 4 + Y + 1), Pixels(X * FrameSize * 4 + Y)))
                 Next Y
             Next X
             i += 1
